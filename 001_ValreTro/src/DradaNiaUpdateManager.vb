@@ -306,13 +306,8 @@ Imports System.Threading
             allUpdates = Me.Updates()
             Dim oneUpdateInstalled As Boolean = False
 
-            ' CodeBase is a URI, so the folder can come back as "file:\C:\App". There ":\" occurs
-            ' twice, and the text after the first one is kept, giving "C:\App". A plain path has a
-            ' single ":\" and is left unchanged.
-            updatesPath = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
-            If updatesPath.IndexOf(":\") <> updatesPath.LastIndexOf(":\") Then
-                updatesPath = updatesPath.Substring(updatesPath.IndexOf(":\") + 2)
-            End If
+            ' CodeBase is a URI ("file:///C:/App/ValreTro.dll"), so its local path gives the folder.
+            updatesPath = Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
             exePath = Path.Combine(updatesPath, "ZenmeLor.exe")
 
             ' Without the installed host, this looks three folders up for the host project's
@@ -345,7 +340,12 @@ Imports System.Threading
                     programToStart = New Process()
                     programToStart.StartInfo.FileName = exePath
                     programToStart.StartInfo.UseShellExecute = True
+                    ' The host stores its port once it listens, so the old one is cleared and the
+                    ' first install waits for the new one (or for the host to end).
+                    SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", "")
                     programToStart.Start()
+                    Do While GetSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", "") = "" AndAlso Not programToStart.WaitForExit(200)
+                    Loop
                 Catch ex As Exception
                     WriteToEventLog("Error starting update installer host: " & ex.Message, "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
                     Try

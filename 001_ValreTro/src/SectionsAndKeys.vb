@@ -62,3 +62,10 @@ Friend Class KeyNotFoundException
         MyBase.New("The key '" & KeyName & "' was not found.")
     End Sub
 End Class
+
+Friend Class FileNotSpecifiedException
+    Inherits Exception
+    Public Sub New()
+        MyBase.New("No INI file was specified.")
+    End Sub
+End Class

@@ -12,7 +12,7 @@ Module modMisc
     ''' This proxy is created on first use from the "DradaNiaCatSvcSoap" endpoint configuration and
     ''' is then reused by every online call.
     ''' </summary>
-    Public gwebSvc As DradaNiaCatSrvRef.DradaNiaCatSvcSoapClient
+    Public gwebSvc As DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient
 
     Friend Function CreateUpdatesDataSet() As DataSet
 
@@ -327,7 +327,7 @@ Module modMisc
         Try
 
             If gwebSvc Is Nothing Then
-                gwebSvc = New DradaNiaCatSrvRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
+                gwebSvc = New DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
             End If
 
             ' manufacturerName must hold a second name whenever the first one returns an empty
@@ -378,7 +378,7 @@ Module modMisc
         Try
 
             If gwebSvc Is Nothing Then
-                gwebSvc = New DradaNiaCatSrvRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
+                gwebSvc = New DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
             End If
 
             strVer = gwebSvc.LatestProgramVersion(programName)
@@ -416,7 +416,7 @@ Module modMisc
         Try
             'create service proxy
             If gwebSvc Is Nothing Then
-                gwebSvc = New DradaNiaCatSrvRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
+                gwebSvc = New DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
             End If
             ' The 15-second send timeout is set on the binding of the shared proxy, which the
             ' other online calls also use.

@@ -7,9 +7,9 @@ Public Class AppContent
         '   Start remoting and expose our remoting interface
         Try
             Dim tcpPORT As Integer = GetAvailableTcpPort()
-            SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", tcpPORT.ToString)
             RemotingConfiguration.RegisterWellKnownServiceType(GetType(DradaNiaUpdateInstaller.DradaNiaUpdateInstaller), "DradaNiaUpdateInstaller", WellKnownObjectMode.SingleCall)
             ChannelServices.RegisterChannel(CreateLocalTcpChannel(tcpPORT), False)
+            SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", tcpPORT.ToString)
         Catch ex As Exception
             WriteToEventLog("Error loading: " & ex.Message, "ZenmeLor.exe", EventLogEntryType.Error, "ValreTro")
             End

@@ -32,13 +32,17 @@ Namespace DradaNiaCatSvcRef
         <System.ServiceModel.OperationContractAttribute(Action:="http://www.cyvebex.com/webservices/LatestProgramUpdater", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults:=true)>  _
         Function LatestProgramUpdater(ByVal programName As String) As String
+        
+        <System.ServiceModel.OperationContractAttribute(Action:="http://www.cyvebex.com/webservices/Test", ReplyAction:="*"),  _
+         System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults:=true)>  _
+        Function Test() As Boolean
     End Interface
     
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")>  _
     Public Partial Class DradaNiaCatSvcSoapClient
-        Inherits System.ServiceModel.ClientBase(Of PrivaRex.DradaNiaCatSvcRef.DradaNiaCatSvcSoap)
-        Implements PrivaRex.DradaNiaCatSvcRef.DradaNiaCatSvcSoap
+        Inherits System.ServiceModel.ClientBase(Of ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap)
+        Implements ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap
         
         ''' <summary>
         ''' Uses the only endpoint configured for this contract; ClientBase throws if none or more
@@ -71,20 +75,24 @@ Namespace DradaNiaCatSvcRef
         ''' Each call forwards to the channel, which opens on first use. Communication, timeout and
         ''' fault exceptions reach the caller unchanged.
         ''' </summary>
-        Public Function LatestCatalogVersion(ByVal manufacturerName As String, ByVal iniFileName As String) As String Implements PrivaRex.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestCatalogVersion
+        Public Function LatestCatalogVersion(ByVal manufacturerName As String, ByVal iniFileName As String) As String Implements ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestCatalogVersion
             Return MyBase.Channel.LatestCatalogVersion(manufacturerName, iniFileName)
         End Function
         
-        Public Function LatestCatalogInstaller(ByVal manufacturerName As String, ByVal iniFileName As String) As String() Implements PrivaRex.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestCatalogInstaller
+        Public Function LatestCatalogInstaller(ByVal manufacturerName As String, ByVal iniFileName As String) As String() Implements ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestCatalogInstaller
             Return MyBase.Channel.LatestCatalogInstaller(manufacturerName, iniFileName)
         End Function
         
-        Public Function LatestProgramVersion(ByVal programName As String) As String Implements PrivaRex.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestProgramVersion
+        Public Function LatestProgramVersion(ByVal programName As String) As String Implements ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestProgramVersion
             Return MyBase.Channel.LatestProgramVersion(programName)
         End Function
         
-        Public Function LatestProgramUpdater(ByVal programName As String) As String Implements PrivaRex.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestProgramUpdater
+        Public Function LatestProgramUpdater(ByVal programName As String) As String Implements ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.LatestProgramUpdater
             Return MyBase.Channel.LatestProgramUpdater(programName)
+        End Function
+        
+        Public Function Test() As Boolean Implements ValreTro.DradaNiaCatSvcRef.DradaNiaCatSvcSoap.Test
+            Return MyBase.Channel.Test
         End Function
     End Class
 End Namespace
