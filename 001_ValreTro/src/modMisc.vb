@@ -188,7 +188,7 @@ Module modMisc
                     p.EnableRaisingEvents = True
                 End If
                 blnCtrlDone = p.CloseMainWindow()
-                blnCtrlDone = p.WaitForExit(timeoutInMilliseconds)
+                blnCtrlDone = WaitForProcessExit(p, timeoutInMilliseconds)
                 blnClosed = blnCtrlDone
                 Exit For
             End If
@@ -249,7 +249,7 @@ Module modMisc
                     p.EnableRaisingEvents = True
                 End If
                 blnCtrlDone = p.CloseMainWindow()
-                blnCtrlDone = p.WaitForExit(timeoutInMilliseconds)
+                blnCtrlDone = WaitForProcessExit(p, timeoutInMilliseconds)
                 blnClosed = blnCtrlDone
                 Exit For
             End If
@@ -265,6 +265,19 @@ Module modMisc
         ' matched.
         Return blnCtrlDone
 
+    End Function
+
+    ''' <summary>
+    ''' Under Mono, WaitForExit answers False at once for a process that this one did not start, so
+    ''' HasExited is polled until the timeout instead.
+    ''' </summary>
+    Private Function WaitForProcessExit(ByVal p As Process, ByVal timeoutInMilliseconds As Integer) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do Until p.HasExited
+            If watch.ElapsedMilliseconds > timeoutInMilliseconds Then Return False
+            Threading.Thread.Sleep(100)
+        Loop
+        Return True
     End Function
 
     Public Function FileVersion(ByVal filePath As String) As String

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports ValreTro
 Imports ValreTro.DradaNiaUpdateInstallerInterfaces
 Imports Xunit
@@ -33,10 +34,12 @@ Public Class InstallerHostTests
         Dim iniPath As String = Path.Combine(ConfigFolder, "TestProgram.ini")
         File.WriteAllText(iniPath, "[Program]" & vbLf & "Version=1.0" & vbLf)
 
-        Using program As Process = Process.Start(programPath, "300")
+        ' The program runs under a shell of its own, as a user's program is no child of the host.
+        Using shell As Process = Process.Start("/bin/sh", "-c '""" & programPath & """ 300 & wait'")
+            WaitUntil(Function() Process.GetProcesses().Any(Function(p) p.ProcessName = "TestProgram"))
             Dim result As Integer = New ZenmeLor.DradaNiaUpdateInstaller.DradaNiaUpdateInstaller().Install(setupPath, "TestProgram", "", iniPath, "Program", "Version", "3.0")
             Assert.Equal(0, result)
-            Assert.True(program.HasExited)
+            Assert.False(Process.GetProcesses().Any(Function(p) p.ProcessName = "TestProgram"))
         End Using
         Assert.True(File.Exists(setupPath & ".log"))
         Assert.Equal("3.0", INIFile.GetValue("Program", "Version", iniPath))
