@@ -107,22 +107,29 @@ Public Class BitsJob
         If State <> JobState.Suspended Then Exit Sub
         State = JobState.Queued
         _client = New WebClient()
+        ' WebClient posts its events to the thread pool, so a progress report can arrive after the
+        ' completion: it is ignored once the transfer has ended.
         AddHandler _client.DownloadProgressChanged,
             Sub(sender, e)
-                State = JobState.Transferring
-                _progress.BytesTransferred = e.BytesReceived
-                _progress.BytesTotal = e.TotalBytesToReceive
+                SyncLock _progress
+                    If State > JobState.Transferring Then Exit Sub
+                    State = JobState.Transferring
+                    _progress.BytesTransferred = e.BytesReceived
+                    _progress.BytesTotal = e.TotalBytesToReceive
+                End SyncLock
             End Sub
         AddHandler _client.DownloadFileCompleted,
             Sub(sender, e)
-                If e.Cancelled Then Exit Sub
-                If e.Error IsNot Nothing Then
-                    State = JobState.Error
-                Else
-                    _progress.BytesTransferred = New FileInfo(TemporaryPath).Length
-                    _progress.BytesTotal = _progress.BytesTransferred
-                    State = JobState.Transferred
-                End If
+                SyncLock _progress
+                    If e.Cancelled Then Exit Sub
+                    If e.Error IsNot Nothing Then
+                        State = JobState.Error
+                    Else
+                        _progress.BytesTransferred = New FileInfo(TemporaryPath).Length
+                        _progress.BytesTotal = _progress.BytesTransferred
+                        State = JobState.Transferred
+                    End If
+                End SyncLock
             End Sub
         _client.DownloadFileAsync(New Uri(_remoteUrl), TemporaryPath)
     End Sub
