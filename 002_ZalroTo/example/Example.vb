@@ -1,7 +1,6 @@
 ' A small client of the updater's API: it finds the running PrivaRex's published
 ' DradaNiaUpdateManager, has a DradaNiaEventListener relay the manager's events into this domain,
 ' runs a check and prints what it finds.
-Imports System.Collections
 Imports System.Runtime.Remoting.Channels
 Imports System.Runtime.Remoting.Channels.Tcp
 Imports System.Runtime.Serialization.Formatters

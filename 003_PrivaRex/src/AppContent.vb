@@ -1,5 +1,3 @@
-Imports System.Collections
-Imports System.Linq
 Imports System.Net.NetworkInformation
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Channels
