@@ -8,13 +8,10 @@ Imports System.Net
 
 Public Enum JobOwner
     CurrentUser = 0
-    AllUsers = 1
 End Enum
 
 Public Enum JobType
     Download = 0
-    Upload = 1
-    UploadReply = 2
 End Enum
 
 Public Enum JobPriority
@@ -60,7 +57,7 @@ Public Class BitsManager
     End Function
 
     Public Function CreateJob(ByVal displayName As String, ByVal jobType As JobType) As BitsJob
-        Dim job As New BitsJob(displayName)
+        Dim job As New BitsJob()
         SyncLock Jobs
             Jobs.Add(job.JobId, job)
         End SyncLock
@@ -73,15 +70,13 @@ Public Class BitsJob
     Private _client As WebClient
     Private _remoteUrl, _localPath As String
 
-    Friend Sub New(ByVal displayName As String)
-        Me.DisplayName = displayName
+    Friend Sub New()
         JobId = Guid.NewGuid()
         Priority = JobPriority.Normal
         State = JobState.Suspended
     End Sub
 
     Public ReadOnly Property JobId As Guid
-    Public ReadOnly Property DisplayName As String
     Public Property Priority As JobPriority
     Public Property State As JobState
 
