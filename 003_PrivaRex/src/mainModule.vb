@@ -92,6 +92,10 @@ Module mainModule
                 Application.EnableVisualStyles()
                 Dim ctx As AppContent = New AppContent()
                 Application.Run(ctx)
+                ' Ends the process here, as .NET does though thread pool threads are still at work (a check
+                ' that waited behind an install): under Mono both the end of Main and Environment.Exit wait
+                ' for them, and such a check may never end.
+                Process.GetCurrentProcess().Kill()
             End If
         Catch ex As Exception
             WriteToEventLog("Error in Main startup procedure: " & ex.Message, "PrivaRex.exe", EventLogEntryType.Error, "ValreTro")

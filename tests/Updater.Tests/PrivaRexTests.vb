@@ -134,6 +134,61 @@ Public Class PrivaRexTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' PrivaRex.exe run as its users run it, from a copy that asks the catalog service stand-in about
+    ''' eight listed programs: Exit during an install, with the updates window open and a check waiting
+    ''' behind the install, ends the program once the setup has run, while the check is still asking
+    ''' the web service about them.
+    ''' </summary>
+    <Fact>
+    Public Sub ExitDuringAnInstallEndsTheProgramOnceTheSetupHasRun()
+        Prepare()
+        Dim appFolder As String = Path.Combine(ConfigFolder, "exit", "app")
+        Dim dataFolder As String = Path.Combine(ConfigFolder, "exit", "data")
+        Directory.CreateDirectory(appFolder)
+        Directory.CreateDirectory(Path.Combine(dataFolder, "CyveBex", "DradaNiaUpdt"))
+        For Each fileName As String In Directory.GetFiles(OutputFolder)
+            File.Copy(fileName, Path.Combine(appFolder, Path.GetFileName(fileName)))
+        Next
+        Dim config As String = Path.Combine(appFolder, "PrivaRex.exe.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("http://127.0.0.1:8731/", modMisc.gwebSvc.Endpoint.Address.Uri.GetLeftPart(UriPartial.Authority) & "/"))
+        Dim listing As String = "[UpdateApps]" & vbLf & "AppCount=8" & vbLf
+        For i As Integer = 1 To 8
+            listing &= "AppName" & i & "=ExitApp" & i & vbLf & "IniFile" & i & "=%ApplicationData%\ExitApp.ini" & vbLf & "VersionIniSection" & i & "=Program" & vbLf & "VersionIniKey" & i & "=Version" & vbLf
+        Next
+        File.WriteAllText(Path.Combine(appFolder, "ValreTro.dll.ini"), listing)
+        File.Delete(InstalledIniFile)
+        Dim programIni As String = Path.Combine(dataFolder, "ExitApp.ini")
+        File.WriteAllText(programIni, "[Program]" & vbLf & "Version=1.0" & vbLf)
+        AddReadyUpdate("ExitApp1", SetupScript(0, 3))
+        File.Copy(Path.Combine(ConfigFolder, "CyveBex", "DradaNiaUpdt", "DradaNiaUpdates.xml"), Path.Combine(dataFolder, "CyveBex", "DradaNiaUpdt", "DradaNiaUpdates.xml"))
+        DeleteUpdates("ExitApp1")
+
+        Dim ownPort As String = GetSetting("DradaNiaUpdateManager", "Settings", "TCP Port")
+        SaveSetting("DradaNiaUpdateManager", "Settings", "TCP Port", "")
+        Dim startInfo As New ProcessStartInfo(Path.Combine(appFolder, "PrivaRex.exe")) With {.UseShellExecute = False, .WorkingDirectory = appFolder}
+        startInfo.EnvironmentVariables("XDG_CONFIG_HOME") = dataFolder
+        Dim program As Process = Process.Start(startInfo)
+        Try
+            WaitUntil(Function() GetSetting("DradaNiaUpdateManager", "Settings", "TCP Port") <> "")
+            Dim manager = CType(Activator.GetObject(GetType(DradaNiaUpdateManager), "tcp://localhost:" & GetSetting("DradaNiaUpdateManager", "Settings", "TCP Port") & "/DradaNiaUpdateManager"), DradaNiaUpdateManager)
+            ' As a user does: the updates window is open, and a first check has run before the install.
+            manager.ShowUpdatesList()
+            manager.CheckUpdates(True)
+            manager.InstallUpdates()
+            WaitUntil(Function() manager.GetUpdateStatuses().Any(Function(s) s.Status = "Installing"))
+            manager.CheckUpdates(True)
+            manager.ExitApplication()
+
+            Assert.True(program.WaitForExit(60000))
+            Assert.Equal("2.0", INIFile.GetValue("Program", "Version", programIni))
+        Finally
+            If Not program.HasExited Then program.Kill()
+            SaveSetting("DradaNiaUpdateManager", "Settings", "TCP Port", ownPort)
+            File.Delete(InstalledIniFile)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RestartRunsShutdownThroughTheStandIn()
         StartPrivaRex()
