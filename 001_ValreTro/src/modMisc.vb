@@ -234,7 +234,13 @@ Module modMisc
         End If
 
         For Each p In Process.GetProcesses()
-            strProcName = p.ProcessName
+            ' Mono reads a process's name only when asked, and throws for one that has ended since
+            ' the list was taken.
+            Try
+                strProcName = p.ProcessName
+            Catch ex As InvalidOperationException
+                Continue For
+            End Try
             i = InStr(strProcName, ".")
             If i > 0 Then
                 'process name includes an extension.

@@ -62,7 +62,7 @@ Friend Module TestSupport
         uiThread.SetApartmentState(ApartmentState.STA)
         uiThread.IsBackground = True
         uiThread.Start()
-        ready.WaitOne()
+        Assert.True(ready.WaitOne(60000), "PrivaRex did not start.")
     End Sub
 
     Friend Sub OnUi(ByVal action As Action)

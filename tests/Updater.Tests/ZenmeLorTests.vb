@@ -35,10 +35,10 @@ Public Class InstallerHostTests
 
         ' The program runs under a shell of its own, as a user's program is no child of the host.
         Using shell As Process = Process.Start("/bin/sh", "-c '""" & programPath & """ 300 & wait'")
-            WaitUntil(Function() Process.GetProcesses().Any(Function(p) p.ProcessName = "TestProgram"))
+            WaitUntil(Function() Process.GetProcessesByName("TestProgram").Any())
             Dim result As Integer = New ZenmeLor.DradaNiaUpdateInstaller.DradaNiaUpdateInstaller().Install(setupPath, "TestProgram", "", iniPath, "Program", "Version", "3.0")
             Assert.Equal(0, result)
-            Assert.False(Process.GetProcesses().Any(Function(p) p.ProcessName = "TestProgram"))
+            Assert.False(Process.GetProcessesByName("TestProgram").Any())
         End Using
         Assert.True(File.Exists(setupPath & ".log"))
         Assert.Equal("3.0", INIFile.GetValue("Program", "Version", iniPath))
