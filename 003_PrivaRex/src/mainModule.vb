@@ -92,9 +92,11 @@ Module mainModule
                 Application.EnableVisualStyles()
                 Dim ctx As AppContent = New AppContent()
                 Application.Run(ctx)
-                ' Ends the process here, as .NET does though thread pool threads are still at work (a check
-                ' that waited behind an install): under Mono both the end of Main and Environment.Exit wait
-                ' for them, and such a check may never end.
+                ' A client that asked for the exit (ExitApplication) gets its answer first. Then the process
+                ' ends here, as .NET ends it though thread pool threads are still at work (a check that waited
+                ' behind an install): under Mono both the end of Main and Environment.Exit wait for them, and
+                ' such a check may never end.
+                Threading.Thread.Sleep(1000)
                 Process.GetCurrentProcess().Kill()
             End If
         Catch ex As Exception
