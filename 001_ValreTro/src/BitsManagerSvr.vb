@@ -17,7 +17,10 @@ Class BitsManagerSvr
     Public Shared Function Instance() As BitsManagerSvr
         If (_this Is Nothing) Then
             SyncLock (SyncLock_LOCK)
-                _this = New BitsManagerSvr()
+                ' Checked again under the lock: another thread may have made it meanwhile.
+                If (_this Is Nothing) Then
+                    _this = New BitsManagerSvr()
+                End If
             End SyncLock
         End If
         Return _this

@@ -69,9 +69,10 @@ Class DradaNiaAssemblySettings
             Dim configfile As String = asm.CodeBase & ".config"
 
             Dim configdoc As New XmlDocument
-            Dim reader As New XmlTextReader(configfile)
-            reader.XmlResolver = Nothing
-            configdoc.Load(reader)
+            Using reader As New XmlTextReader(configfile)
+                reader.XmlResolver = Nothing
+                configdoc.Load(reader)
+            End Using
 
             Dim nodes As XmlNodeList
             Dim node As XmlNode

@@ -149,6 +149,8 @@ Partial Public Class DradaNiaUpdate
         Try
             mgr = DradaNiaUpdates.Instance
             If mgr.CurrentInstallID = Guid.Empty Then
+                mgr.CurrentInstallID = _ID
+                locked = True
                 Dim tcpPort As String = GetSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", "65535")
                 Dim o As Object = Activator.GetObject(GetType(DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller), "tcp://localhost:" & tcpPort & "/DradaNiaUpdateInstaller")
                 Dim i As DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller = CType(o, DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller)

@@ -328,12 +328,16 @@ Imports System.Threading
             Else
                 updateList = allUpdates.GetUpdatesByProgramName(programName)
             End If
+            ' No stored updates gives Nothing, which runs as an empty list.
+            If updateList Is Nothing Then updateList = New DradaNiaUpdate() {}
 
             ' The host process is started only when there is at least one update. Without the host
-            ' executable nothing is installed.
+            ' executable nothing is installed, and the run ends as canceled.
             If Not updateList Is Nothing AndAlso updateList.Count > 0 Then
                 If Not File.Exists(exePath) Then
                     WriteToEventLog("Installer host, " & exePath & ", not found.", "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
+                    _installStarted = False
+                    RaiseEvent InsatallationCanceled(programName)
                     Exit Sub
                 End If
                 Try
@@ -355,6 +359,8 @@ Imports System.Threading
                         programToStart.Close()
                     Catch
                     End Try
+                    _installStarted = False
+                    RaiseEvent InsatallationCanceled(programName)
                     Exit Sub
                 End Try
 
@@ -384,8 +390,15 @@ Imports System.Threading
                             installFinished = False
                             ' A BITS job's files are not usable until the job is completed, so a
                             ' transferred download is completed here and the install happens on a
-                            ' later pass.
-                            u.CompleteDownload()
+                            ' later pass. One that can't be completed ends the run, and the host is
+                            ' still closed below.
+                            Try
+                                u.CompleteDownload()
+                            Catch ex As Exception
+                                WriteToEventLog(ex.Message, "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
+                                RaiseEvent InstallationStatusChanged(updateProgramName, u.UpdateName, u.Version, "Error")
+                                Exit Do
+                            End Try
                             RaiseEvent InstallationStatusChanged(updateProgramName, u.UpdateName, u.Version, "Downloaded")
                         Case DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_ACKNOWLEDGED, DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_COMPLETED
                             Try
@@ -865,11 +878,12 @@ Imports System.Threading
                                         If oldUpdate Then
                                             Dim appNamePostfix As String
                                             ' A catalog split into several files gets numbered
-                                            ' update names. The postfix starts at "1" and is
+                                            ' update names. The postfix starts at "0" and is
                                             ' incremented before first use, so three URLs produce
-                                            ' "(2)", "(3)" and "(4)". A single URL gets no suffix.
+                                            ' "(1)", "(2)" and "(3)", as the scan above expects. A
+                                            ' single URL gets no suffix.
                                             If paths.Count > 1 Then
-                                                appNamePostfix = "1"
+                                                appNamePostfix = "0"
                                             Else
                                                 appNamePostfix = ""
                                             End If

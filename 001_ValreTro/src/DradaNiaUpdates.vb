@@ -24,7 +24,10 @@ Public Class DradaNiaUpdates
     Friend Shared Function Instance() As DradaNiaUpdates
         If (_this Is Nothing) Then
             SyncLock (SyncLock_LOCK)
-                _this = New DradaNiaUpdates()
+                ' Checked again under the lock: another thread may have made it meanwhile.
+                If (_this Is Nothing) Then
+                    _this = New DradaNiaUpdates()
+                End If
             End SyncLock
         End If
         Return _this
@@ -369,12 +372,16 @@ Public Class DradaNiaUpdates
                     End If
                 End If
 
+                ' Rows deleted above can't be read, so their deletion is accepted first.
+                If bChanges Then _ds.Tables(0).AcceptChanges()
                 Dim allUpdates As DradaNiaUpdate() = GetAllUpdates()
-                For Each dradaNiaUpdate As DradaNiaUpdate In allUpdates
-                    If Not dradaNiaUpdate.IsStillValid Then
-                        dradaNiaUpdate.Delete()
-                    End If
-                Next
+                If Not allUpdates Is Nothing Then
+                    For Each dradaNiaUpdate As DradaNiaUpdate In allUpdates
+                        If Not dradaNiaUpdate.IsStillValid Then
+                            dradaNiaUpdate.Delete()
+                        End If
+                    Next
+                End If
 
             Catch ex As Exception
 
@@ -422,8 +429,11 @@ Public Class DradaNiaUpdates
             newRow("InstallStartDate") = installStartDate
 
             ' A row that breaks a table constraint, such as a repeated key, makes Rows.Add
-            ' throw and the method return False without adding it.
-            dt.Rows.Add(newRow)
+            ' throw and the method return False without adding it. The lock keeps readers of the
+            ' table and its views out while the row goes in.
+            SyncLock (SyncLock_LOCK)
+                dt.Rows.Add(newRow)
+            End SyncLock
             ' Every add writes the whole dataset; if the save fails the method returns False
             ' but the row stays in the table.
             Return SaveToFile()

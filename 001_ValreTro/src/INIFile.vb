@@ -148,12 +148,13 @@ Public Class INIFile
     ''' <returns>A <see cref="Section" /> containing the requested data</returns>
     Public Function FindSection(ByVal SectionName As String) As Section
         For Each s As Section In Sections
-            ' A section whose Name is Nothing matches only a Nothing SectionName.
+            ' A section whose Name is Nothing matches only a Nothing SectionName, and a Nothing
+            ' SectionName matches no other.
             If s.Name Is Nothing Then
                 If SectionName Is Nothing Then
                     Return s
                 End If
-            ElseIf s.Name.ToLower = SectionName.ToLower Then
+            ElseIf SectionName IsNot Nothing AndAlso s.Name.ToLower = SectionName.ToLower Then
                 Return s
             End If
         Next

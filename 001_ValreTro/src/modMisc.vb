@@ -345,7 +345,7 @@ Module modMisc
 
         Try
 
-            If gwebSvc Is Nothing Then
+            If gwebSvc Is Nothing OrElse gwebSvc.State = CommunicationState.Faulted Then
                 gwebSvc = New DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
             End If
 
@@ -396,7 +396,7 @@ Module modMisc
 
         Try
 
-            If gwebSvc Is Nothing Then
+            If gwebSvc Is Nothing OrElse gwebSvc.State = CommunicationState.Faulted Then
                 gwebSvc = New DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
             End If
 
@@ -434,7 +434,7 @@ Module modMisc
         'Test web service
         Try
             'create service proxy
-            If gwebSvc Is Nothing Then
+            If gwebSvc Is Nothing OrElse gwebSvc.State = CommunicationState.Faulted Then
                 gwebSvc = New DradaNiaCatSvcRef.DradaNiaCatSvcSoapClient("DradaNiaCatSvcSoap")
             End If
             ' The 15-second send timeout is set on the binding of the shared proxy, which the
@@ -482,6 +482,8 @@ Module modMisc
                     Exit For
                 End If
             Next
+            ' Equal as far as both go: the one with more parts is the newer.
+            If j = 0 AndAlso varLatestVer.Count > varCurrVer.Count Then IsVersionNewer = True
         End If
 
     End Function
@@ -644,6 +646,8 @@ Module modMisc
 
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
 
     End Function

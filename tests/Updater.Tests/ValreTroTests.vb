@@ -27,6 +27,14 @@ Public Class IniFileTests
         Assert.Equal("v", INIFile.GetValue("New", "Key", iniPath))
         INIFile.DeleteSection("New", iniPath)
         Assert.Null(New INIFile(iniPath).FindSection("New"))
+
+        ' Where every section has a header, a Nothing section name finds none until a key is set.
+        File.WriteAllText(iniPath, "[Main]" & vbLf & "x=1" & vbLf)
+        Dim headed As New INIFile(iniPath)
+        Assert.Null(headed.GetValue(Nothing, "x"))
+        headed.SetValue(Nothing, "x", "2")
+        Assert.Equal("2", headed.GetValue(Nothing, "x"))
+        Assert.Equal("1", headed.GetValue("Main", "x"))
     End Sub
 
     <Fact>
@@ -83,6 +91,8 @@ Public Class UpdateStoreTests
         add(DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_COMPLETED, DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_ERROR)
         add(DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_COMPLETED, DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_INSTALLED)
         add(DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_COMPLETED, DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_READY)
+        ' Still downloading, but its download job is gone: dropped after the rows above.
+        add(DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_TRANSFERRING, DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_NOT_READY)
         Try
             DradaNiaUpdates.Instance().Purge()
             Dim left() As DradaNiaUpdate = DradaNiaUpdates.Instance().GetUpdatesByProgramName("PurgeApp")
@@ -142,6 +152,51 @@ Public Class InstallOutcomeTests
         Finally
             DeleteUpdates("RestartApp")
             DeleteUpdates("CancelApp")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A run that installs nothing still ends with its event, and Installing is False after it.
+    ''' </summary>
+    <Fact>
+    Public Sub ARunThatCannotInstallStillEnds()
+        Prepare()
+        Dim manager As New DradaNiaUpdateManager()
+        Dim ended As New AutoResetEvent(False)
+        Dim canceled As New AutoResetEvent(False)
+        AddHandler manager.InstallationFinished, Sub(programName, restartRequired) ended.Set()
+        AddHandler manager.InsatallationCanceled, Sub(programName) canceled.Set()
+        Dim host As String = Path.Combine(OutputFolder, "ZenmeLor.exe")
+        Try
+            ' No stored updates for the program.
+            manager.InstallUpdates("NoUpdatesApp")
+            Assert.True(ended.WaitOne(60000))
+            Assert.False(manager.Installing)
+
+            ' No installer host.
+            AddReadyUpdate("NoHostApp", SetupScript(0))
+            File.Move(host, host & ".away")
+            manager.InstallUpdates("NoHostApp")
+            Assert.True(canceled.WaitOne(60000))
+            Assert.False(manager.Installing)
+            File.Move(host & ".away", host)
+
+            ' A transferred download that can't be completed: its temporary file is gone.
+            Dim localPath As String = Path.Combine(ConfigFolder, "UncompletableSetup.exe")
+            Dim job As SharpBits.Base.BitsJob = New SharpBits.Base.BitsManager().CreateJob("Program Update - UncompletableApp", SharpBits.Base.JobType.Download)
+            job.AddFile(modMisc.gwebSvc.Endpoint.Address.Uri.GetLeftPart(UriPartial.Authority) & "/files/DemoAppSetup.exe", localPath)
+            job.Resume()
+            WaitUntil(Function() job.State = SharpBits.Base.JobState.Transferred)
+            File.Delete(localPath & ".bitstmp")
+            Dim update As New DradaNiaUpdate("Program Update - UncompletableApp", "UncompletableApp", DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_NOT_READY, "2.0", "", "", localPath, "", job, Date.MinValue)
+            update.Save()
+            manager.InstallUpdates("UncompletableApp")
+            Assert.True(ended.WaitOne(60000))
+            Assert.False(manager.Installing)
+        Finally
+            If File.Exists(host & ".away") Then File.Move(host & ".away", host)
+            DeleteUpdates("NoHostApp")
+            DeleteUpdates("UncompletableApp")
         End Try
     End Sub
 
