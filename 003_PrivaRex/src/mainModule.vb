@@ -308,6 +308,8 @@ Module mainModule
 
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 

@@ -56,6 +56,8 @@ Public Class AppContent
             Return True
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 End Class

@@ -64,6 +64,8 @@ Public Class MainForm
             Return True
         Catch Ex As Exception
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 End Class
