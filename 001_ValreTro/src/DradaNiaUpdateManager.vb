@@ -333,7 +333,7 @@ Imports System.Threading
 
             ' The host process is started only when there is at least one update. Without the host
             ' executable nothing is installed, and the run ends as canceled.
-            If Not updateList Is Nothing AndAlso updateList.Count > 0 Then
+            If updateList.Count > 0 Then
                 If Not File.Exists(exePath) Then
                     WriteToEventLog("Installer host, " & exePath & ", not found.", "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
                     _installStarted = False
