@@ -47,73 +47,56 @@ Public Class DradaNiaUpdates
 
     Friend Function GetRow(ByVal g As Guid) As DataRow
         GetRow = Nothing
-        Try
-            Dim dt As DataTable = _ds.Tables(0)
-            ' Rows.Find needs a primary key on the table and returns Nothing when no row has
-            ' the key. This method takes no lock.
-            GetRow = dt.Rows.Find(g)
-        Finally
-
-        End Try
+        Dim dt As DataTable = _ds.Tables(0)
+        ' Rows.Find needs a primary key on the table and returns Nothing when no row has
+        ' the key. This method takes no lock.
+        GetRow = dt.Rows.Find(g)
     End Function
 
     Public Function GetUpdate(ByVal index As Integer) As DradaNiaUpdate
         GetUpdate = Nothing
-        Try
-            SyncLock (SyncLock_LOCK)
-                Dim dt As DataTable = _ds.Tables(0)
+        SyncLock (SyncLock_LOCK)
+            Dim dt As DataTable = _ds.Tables(0)
 
-                Dim nRows As Integer = dt.Rows.Count
-                If nRows > 0 Then
-                    ' An index outside 0 to Count-1 gives Nothing rather than an exception.
-                    If (index >= 0 And index < nRows) Then
-                        Dim dr As DataRow = dt.Rows(index)
-                        GetUpdate = GetUpdateFromRecord(dr)
-                    End If
+            Dim nRows As Integer = dt.Rows.Count
+            If nRows > 0 Then
+                ' An index outside 0 to Count-1 gives Nothing rather than an exception.
+                If (index >= 0 And index < nRows) Then
+                    Dim dr As DataRow = dt.Rows(index)
+                    GetUpdate = GetUpdateFromRecord(dr)
                 End If
-            End SyncLock
-        Finally
-
-        End Try
+            End If
+        End SyncLock
     End Function
 
     Public Function GetUpdate(ByVal id As Guid) As DradaNiaUpdate
         GetUpdate = Nothing
-        Try
-            SyncLock (SyncLock_LOCK)
-                Dim dt As DataTable = _ds.Tables(0)
-                Dim nRows As Integer = dt.Rows.Count
-                If nRows > 0 Then ' not empty, search for a specific row
-                    Dim r As DataRow = dt.Rows.Find(id)
-                    If r IsNot Nothing Then
-                        GetUpdate = GetUpdateFromRecord(r)
-                    End If
+        SyncLock (SyncLock_LOCK)
+            Dim dt As DataTable = _ds.Tables(0)
+            Dim nRows As Integer = dt.Rows.Count
+            If nRows > 0 Then ' not empty, search for a specific row
+                Dim r As DataRow = dt.Rows.Find(id)
+                If r IsNot Nothing Then
+                    GetUpdate = GetUpdateFromRecord(r)
                 End If
-            End SyncLock
-        Finally
-
-        End Try
+            End If
+        End SyncLock
     End Function
 
     Public Function GetUpdate(ByVal idString As String) As DradaNiaUpdate
         GetUpdate = Nothing
-        Try
-            SyncLock (SyncLock_LOCK)
-                Dim dt As DataTable = _ds.Tables(0)
-                Dim nRows As Integer = dt.Rows.Count
-                If nRows > 0 Then
-                    ' The string is parsed only when the table has rows, so a malformed id on
-                    ' an empty table returns Nothing; otherwise New Guid throws through the
-                    ' empty Finally.
-                    Dim id As Guid = New Guid(idString)
-                    ' Taking the same lock again is allowed because Monitor locks are
-                    ' reentrant on one thread.
-                    GetUpdate = GetUpdate(id)
-                End If
-            End SyncLock
-        Finally
-
-        End Try
+        SyncLock (SyncLock_LOCK)
+            Dim dt As DataTable = _ds.Tables(0)
+            Dim nRows As Integer = dt.Rows.Count
+            If nRows > 0 Then
+                ' The string is parsed only when the table has rows, so a malformed id on
+                ' an empty table returns Nothing; otherwise New Guid throws.
+                Dim id As Guid = New Guid(idString)
+                ' Taking the same lock again is allowed because Monitor locks are
+                ' reentrant on one thread.
+                GetUpdate = GetUpdate(id)
+            End If
+        End SyncLock
     End Function
 
     Public Function UpdateNameExists(ByVal updateName As String) As Boolean
@@ -333,7 +316,6 @@ Public Class DradaNiaUpdates
                     If (rows.Count > 0) Then
                         For Each rv As DataRowView In rows
                             rv.Delete()
-                            bChanges = True
                         Next rv
                         bChanges = True
                     End If
@@ -376,9 +358,9 @@ Public Class DradaNiaUpdates
                 If bChanges Then _ds.Tables(0).AcceptChanges()
                 Dim allUpdates As DradaNiaUpdate() = GetAllUpdates()
                 If Not allUpdates Is Nothing Then
-                    For Each dradaNiaUpdate As DradaNiaUpdate In allUpdates
-                        If Not dradaNiaUpdate.IsStillValid Then
-                            dradaNiaUpdate.Delete()
+                    For Each update As DradaNiaUpdate In allUpdates
+                        If Not update.IsStillValid Then
+                            update.Delete()
                         End If
                     Next
                 End If
@@ -444,71 +426,67 @@ Public Class DradaNiaUpdates
 
     Private Function GetUpdateFromRecord(ByVal r As DataRow) As DradaNiaUpdate
         GetUpdateFromRecord = Nothing
-        Try
-            Dim g As Guid = CType(r("GUID"), Guid)
+        Dim g As Guid = CType(r("GUID"), Guid)
 
-            Dim bm As BitsManagerSvr = BitsManagerSvr.Instance()
+        Dim bm As BitsManagerSvr = BitsManagerSvr.Instance()
 
-            ' Concatenating with an empty string turns DBNull into an empty string, so text
-            ' columns never yield Nothing.
-            Dim updateName As String = r("UpdateName") & ""
-            Dim programName As String = r("ProgramName") & ""
-            Dim version As String = r("Version") & ""
-            ' These byte columns have no DBNull guard; a null here makes the conversion throw
-            ' out of this method.
-            Dim installState As Byte = r("InstallState")
-            Dim downloadPriority As Byte = r("DownloadPriority")
-            Dim downloadState As Byte = r("DownloadState")
-            Dim closeBeforeInstallAppTitleLike As String = r("CloseBeforeInstallAppTitleLike") & ""
-            Dim closeBeforeInstallProcessName As String = r("CloseBeforeInstallProcessName") & ""
-            Dim localFilePath As String = r("LocalFilePath") & ""
-            Dim remoteFilePath As String = r("RemoteFilePath") & ""
-            ' A missing start date becomes DateTime.MinValue; IIf evaluates both branches,
-            ' which is harmless because reading a DBNull field does not throw.
-            Dim installStartDate As DateTime = IIf(IsDBNull(r("InstallStartDate")), DateTime.MinValue, r("InstallStartDate"))
+        ' Concatenating with an empty string turns DBNull into an empty string, so text
+        ' columns never yield Nothing.
+        Dim updateName As String = r("UpdateName") & ""
+        Dim programName As String = r("ProgramName") & ""
+        Dim version As String = r("Version") & ""
+        ' These byte columns have no DBNull guard; a null here makes the conversion throw
+        ' out of this method.
+        Dim installState As Byte = r("InstallState")
+        Dim downloadPriority As Byte = r("DownloadPriority")
+        Dim downloadState As Byte = r("DownloadState")
+        Dim closeBeforeInstallAppTitleLike As String = r("CloseBeforeInstallAppTitleLike") & ""
+        Dim closeBeforeInstallProcessName As String = r("CloseBeforeInstallProcessName") & ""
+        Dim localFilePath As String = r("LocalFilePath") & ""
+        Dim remoteFilePath As String = r("RemoteFilePath") & ""
+        ' A missing start date becomes DateTime.MinValue; IIf evaluates both branches,
+        ' which is harmless because reading a DBNull field does not throw.
+        Dim installStartDate As DateTime = IIf(IsDBNull(r("InstallStartDate")), DateTime.MinValue, r("InstallStartDate"))
 
-            Dim bj As BitsJob
-            ' GetJobs() returns the job list cached at the last refresh, so a BITS job created
-            ' since then is not seen and the row falls back to its stored state and priority.
-            Dim bjs As BitsJobs = bm.GetJobs()
-            ' With a matching job the update takes its state from the live job; the stored
-            ' DownloadState and DownloadPriority are used only when no job has this GUID.
-            If bjs.ContainsKey(g) Then
+        Dim bj As BitsJob
+        ' GetJobs() returns the job list cached at the last refresh, so a BITS job created
+        ' since then is not seen and the row falls back to its stored state and priority.
+        Dim bjs As BitsJobs = bm.GetJobs()
+        ' With a matching job the update takes its state from the live job; the stored
+        ' DownloadState and DownloadPriority are used only when no job has this GUID.
+        If bjs.ContainsKey(g) Then
 
-                bj = bjs.Item(g)
+            bj = bjs.Item(g)
 
-                GetUpdateFromRecord = New DradaNiaUpdate(updateName, _
-                                           programName, _
-                                           installState, _
-                                           version, _
-                                           closeBeforeInstallAppTitleLike, _
-                                           closeBeforeInstallProcessName, _
-                                           localFilePath, _
-                                           remoteFilePath, _
-                                           bj, _
-                                           installStartDate)
-            Else
+            GetUpdateFromRecord = New DradaNiaUpdate(updateName, _
+                                       programName, _
+                                       installState, _
+                                       version, _
+                                       closeBeforeInstallAppTitleLike, _
+                                       closeBeforeInstallProcessName, _
+                                       localFilePath, _
+                                       remoteFilePath, _
+                                       bj, _
+                                       installStartDate)
+        Else
 
-                GetUpdateFromRecord = New DradaNiaUpdate(updateName, _
-                                           programName, _
-                                           installState, _
-                                           version, _
-                                           closeBeforeInstallAppTitleLike, _
-                                           closeBeforeInstallProcessName, _
-                                           g, _
-                                           localFilePath, _
-                                           remoteFilePath, _
-                                           downloadState, _
-                                           downloadPriority, _
-                                           installStartDate)
-            End If
+            GetUpdateFromRecord = New DradaNiaUpdate(updateName, _
+                                       programName, _
+                                       installState, _
+                                       version, _
+                                       closeBeforeInstallAppTitleLike, _
+                                       closeBeforeInstallProcessName, _
+                                       g, _
+                                       localFilePath, _
+                                       remoteFilePath, _
+                                       downloadState, _
+                                       downloadPriority, _
+                                       installStartDate)
+        End If
 
-            bjs = Nothing
-            bj = Nothing
-            bm = Nothing
-        Finally
-
-        End Try
+        bjs = Nothing
+        bj = Nothing
+        bm = Nothing
     End Function
 
     Private _dvUpdateName As DataView
