@@ -35,9 +35,7 @@ Public Class DradaNiaIniSettings
 
     Default Public ReadOnly Property Item(ByVal section As String, ByVal key As String) As String
         Get
-            Dim value As String = String.Empty
-            value = ReadIni(_iniFile, section, key)
-            Return value
+            Return ReadIni(_iniFile, section, key)
         End Get
     End Property
 
@@ -55,7 +53,8 @@ Public Class DradaNiaIniSettings
         Dim tmpInstalledAppTitleLike As String
         Dim tmpAppTitleLike As String
         Dim tmpInstalledTimestamp As String
-        Dim tmpAppTimestamp As String
+        Dim tmpInstalledAppCount As String
+        Dim tmpAppCount As String
         Dim appNameMatch As Boolean = False
         Dim replaceSection As Boolean = False
         Dim tmpTimestamp1 As String
@@ -70,11 +69,11 @@ Public Class DradaNiaIniSettings
                 Try
                     Dim iniInfo As New FileInfo(iniFile)
 
-                    tmpInstalledTimestamp = ReadIni(installedIniFile, "UpdateApps", "AppCount")
-                    If tmpInstalledTimestamp.Length > 0 Then
-                        tmpAppTimestamp = ReadIni(iniFile, "UpdateApps", "AppCount")
-                        installedIniFileAppCount = CInt(tmpInstalledTimestamp)
-                        iniFileAppCount = CInt(tmpAppTimestamp)
+                    tmpInstalledAppCount = ReadIni(installedIniFile, "UpdateApps", "AppCount")
+                    If tmpInstalledAppCount.Length > 0 Then
+                        tmpAppCount = ReadIni(iniFile, "UpdateApps", "AppCount")
+                        installedIniFileAppCount = CInt(tmpInstalledAppCount)
+                        iniFileAppCount = CInt(tmpAppCount)
                         For i = 1 To iniFileAppCount
                             appNameMatch = False
                             replaceSection = False
@@ -137,8 +136,8 @@ Public Class DradaNiaIniSettings
                     Else
                         tmpTimestamp = Now
                         File.Copy(iniFile, installedIniFile, True)
-                        tmpAppTimestamp = ReadIni(iniFile, "UpdateApps", "AppCount")
-                        iniFileAppCount = CInt(tmpAppTimestamp)
+                        tmpAppCount = ReadIni(iniFile, "UpdateApps", "AppCount")
+                        iniFileAppCount = CInt(tmpAppCount)
                         For i = 1 To iniFileAppCount
                             WritePrivateProfileString("UpdateApps", "Timestamp" & i.ToString, tmpTimestamp.ToString, installedIniFile)
                         Next
@@ -150,8 +149,8 @@ Public Class DradaNiaIniSettings
         ElseIf File.Exists(iniFile) Then
             tmpTimestamp = Now
             File.Copy(iniFile, installedIniFile, True)
-            tmpAppTimestamp = ReadIni(iniFile, "UpdateApps", "AppCount")
-            iniFileAppCount = CInt(tmpAppTimestamp)
+            tmpAppCount = ReadIni(iniFile, "UpdateApps", "AppCount")
+            iniFileAppCount = CInt(tmpAppCount)
             For i = 1 To iniFileAppCount
                 WritePrivateProfileString("UpdateApps", "Timestamp" & i.ToString, tmpTimestamp.ToString, installedIniFile)
             Next

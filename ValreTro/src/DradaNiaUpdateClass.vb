@@ -1,6 +1,5 @@
 Imports SharpBits.Base
 Imports System.ComponentModel
-Imports System.Threading.Thread
 
 
 <Serializable()> _
@@ -44,7 +43,6 @@ Partial Public Class DradaNiaUpdate
     Private _InstallState As INSTALL_STATE
     Private _CloseBeforeInstallAppTitleLike As String
     Private _CloseBeforeInstallProcessName As String
-    Private mstrXMLFilePath As String
 
     Private _DownloadState As DOWNLOAD_STATE
     Private _DownloadPriority As DOWNLOAD_PRIORITY
@@ -152,8 +150,7 @@ Partial Public Class DradaNiaUpdate
                 mgr.CurrentInstallID = _ID
                 locked = True
                 Dim tcpPort As String = GetSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", "65535")
-                Dim o As Object = Activator.GetObject(GetType(DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller), "tcp://localhost:" & tcpPort & "/DradaNiaUpdateInstaller")
-                Dim i As DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller = CType(o, DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller)
+                Dim installer As DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller = CType(Activator.GetObject(GetType(DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller), "tcp://localhost:" & tcpPort & "/DradaNiaUpdateInstaller"), DradaNiaUpdateInstallerInterfaces.IDradaNiaUpdateInstaller)
                 _InstallState = INSTALL_STATE.INSTALL_STATE_STARTED
                 _InstallStartDate = Now
                 Save()
@@ -161,12 +158,12 @@ Partial Public Class DradaNiaUpdate
                 If _UpdateName = "Program Update - " & _ProgramName Then
                     GetUpdateAppIniSettingNames(updateAppIniFile, updateAppVersionIniSection, updateAppVersionIniKey)
                     If updateAppIniFile.Length > 0 AndAlso updateAppVersionIniSection.Length > 0 AndAlso updateAppVersionIniKey.Length > 0 Then
-                        returnVal = i.Install(_LocalFilePath, _CloseBeforeInstallProcessName, _CloseBeforeInstallAppTitleLike, updateAppIniFile, updateAppVersionIniSection, updateAppVersionIniKey, _Version)
+                        returnVal = installer.Install(_LocalFilePath, _CloseBeforeInstallProcessName, _CloseBeforeInstallAppTitleLike, updateAppIniFile, updateAppVersionIniSection, updateAppVersionIniKey, _Version)
                     Else
-                        returnVal = i.Install(_LocalFilePath, _CloseBeforeInstallProcessName, _CloseBeforeInstallAppTitleLike)
+                        returnVal = installer.Install(_LocalFilePath, _CloseBeforeInstallProcessName, _CloseBeforeInstallAppTitleLike)
                     End If
                 Else
-                    returnVal = i.Install(_LocalFilePath, _CloseBeforeInstallProcessName, _CloseBeforeInstallAppTitleLike)
+                    returnVal = installer.Install(_LocalFilePath, _CloseBeforeInstallProcessName, _CloseBeforeInstallAppTitleLike)
                 End If
                 Select Case returnVal
                     Case 0
@@ -229,7 +226,7 @@ Partial Public Class DradaNiaUpdate
             Dim data As System.Data.DataRow
             Dim updates As DradaNiaUpdates = DradaNiaUpdates.Instance
             data = updates.GetRow(Me._ID)
-            _InstallState = CType(CByte(data.Item("InstallState")), INSTALL_STATE)
+            _InstallState = CType(data.Item("InstallState"), INSTALL_STATE)
             Return _InstallState
         End Get
         Friend Set(ByVal value As INSTALL_STATE)

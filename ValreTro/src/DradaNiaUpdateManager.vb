@@ -14,9 +14,9 @@ Imports System.Threading
     ''' <summary>
     ''' The locks are Shared while the flags they guard belong to each instance, so the locks
     ''' serialize work across every manager in the process. Where locks nest, Install_LOCK is taken
-    ''' first and SyncLock_LOCK or Updates_LOCK inside it. Keep that order to avoid deadlock.
+    ''' first and Checking_LOCK or Updates_LOCK inside it. Keep that order to avoid deadlock.
     ''' </summary>
-    Private Shared ReadOnly SyncLock_LOCK As New Object()
+    Private Shared ReadOnly Checking_LOCK As New Object()
     Private _checking As Boolean
     Private _restartRequired As Boolean
     Private Shared ReadOnly Install_LOCK As New Object()
@@ -67,48 +67,48 @@ Imports System.Threading
     ''' is running. On an error it logs and returns False.
     ''' </summary>
     Public Function ProgramsToBeUpdatedAreNotRunning() As Boolean
-        Dim found, programsNotRunning As Boolean
+        Dim found, noneReady As Boolean
         found = False
-        programsNotRunning = True
+        noneReady = True
 
         Try
             SyncLock Install_LOCK
                 Dim allUpdates As DradaNiaUpdates = Me.Updates()
                 Dim updatesCount As Integer = allUpdates.Count
                 Dim update As DradaNiaUpdate
-                Dim pointerLength, i As Integer
-                Dim appName, catalogFolderShortName, checkFileName As String
+                Dim dotPosition, i As Integer
+                Dim processName, baseProcessName, appTitleLike As String
                 Dim runningName, compareName As String
                 Dim appRunning As Boolean = False
 
                 appRunning = False
-                programsNotRunning = True
+                noneReady = True
 
                 For i = 0 To updatesCount - 1
                     update = allUpdates.GetUpdate(i)
                     If update.InstallState = DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_READY Then
-                        programsNotRunning = False
-                        appName = update.CloseBeforeInstallProcessName.Trim()
+                        noneReady = False
+                        processName = update.CloseBeforeInstallProcessName.Trim()
                         ' Process names are compared without extension unless the running name
                         ' itself has a dot. For example, a configured "App.exe" matches a process
                         ' named "App".
-                        pointerLength = InStrRev(appName, ".")
-                        If pointerLength > 0 Then
-                            catalogFolderShortName = Left(appName, pointerLength - 1)
+                        dotPosition = InStrRev(processName, ".")
+                        If dotPosition > 0 Then
+                            baseProcessName = Left(processName, dotPosition - 1)
                         Else
-                            catalogFolderShortName = appName
+                            baseProcessName = processName
                         End If
-                        checkFileName = update.CloseBeforeInstallAppTitleLike()
+                        appTitleLike = update.CloseBeforeInstallAppTitleLike()
 
-                        If appName.Length > 0 Then
+                        If processName.Length > 0 Then
                             'Check for running processes by name
                             For Each p As Process In System.Diagnostics.Process.GetProcesses()
                                 runningName = p.ProcessName
-                                pointerLength = InStr(runningName, ".")
-                                If pointerLength > 0 Then
-                                    compareName = appName
+                                dotPosition = InStr(runningName, ".")
+                                If dotPosition > 0 Then
+                                    compareName = processName
                                 Else
-                                    compareName = catalogFolderShortName
+                                    compareName = baseProcessName
                                 End If
                                 If runningName.ToLower() = compareName.ToLower() Then
                                     appRunning = True
@@ -118,10 +118,10 @@ Imports System.Threading
                         Else
                             ' The window title check is used only when no process name is
                             ' configured. It matches a substring, ignoring case.
-                            If checkFileName.Length > 0 Then
+                            If appTitleLike.Length > 0 Then
                                 'Check for running processes by window title
                                 For Each p As Process In System.Diagnostics.Process.GetProcesses()
-                                    If p.MainWindowTitle.IndexOf(checkFileName, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
+                                    If p.MainWindowTitle.IndexOf(appTitleLike, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                                         appRunning = True
                                         Exit For
                                     End If
@@ -133,7 +133,7 @@ Imports System.Threading
                     If appRunning Then Exit For
                 Next
 
-                If Not appRunning And (Not programsNotRunning) Then
+                If Not appRunning And (Not noneReady) Then
                     found = True
                 End If
             End SyncLock
@@ -163,7 +163,6 @@ Imports System.Threading
         Dim update As DradaNiaUpdate
         Dim updateStatus As DradaNiaUpdateStatus
         Dim i As Integer
-        Dim percent As Single
         Dim statuses As New List(Of DradaNiaUpdateStatus)
 
         For i = 0 To updatesCount - 1
@@ -183,9 +182,8 @@ Imports System.Threading
                             Case DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_TRANSFERRED, DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_ACKNOWLEDGED, DradaNiaUpdate.DOWNLOAD_STATE.DL_STATE_COMPLETED
                                 updateStatus.Status = "Downloaded"
                             Case Else
-                                percent = update.DownloadPercentage
                                 ' CInt rounds half to even, so 42.5% shows as 42%.
-                                updateStatus.Status = "Downloading (" & CInt(percent).ToString() & "%)"
+                                updateStatus.Status = "Downloading (" & CInt(update.DownloadPercentage).ToString() & "%)"
                         End Select
                     Case DradaNiaUpdate.INSTALL_STATE.INSTALL_STATE_ERROR
                         updateStatus.Status = "Error"
@@ -217,7 +215,7 @@ Imports System.Threading
 
         ' Only one check runs at a time. A second caller either gets ErrorCheckingUpdates and
         ' returns at once, or polls below until the flag is free.
-        SyncLock SyncLock_LOCK
+        SyncLock Checking_LOCK
             If Not _checking Then
                 _checking = True
                 canCheck = True
@@ -234,7 +232,7 @@ Imports System.Threading
         Do Until canCheck
             System.Threading.Thread.Sleep(1000)
 
-            SyncLock SyncLock_LOCK
+            SyncLock Checking_LOCK
                 canCheck = Not _checking
                 If Not _checking Then
                     _checking = True
@@ -262,7 +260,7 @@ Imports System.Threading
             End Try
             ' _checking is cleared before FinishedCheckingUpdates is raised. A handler that starts
             ' another check is then not rejected as busy.
-            SyncLock SyncLock_LOCK
+            SyncLock Checking_LOCK
                 _checking = False
             End SyncLock
             RaiseEvent FinishedCheckingUpdates()
@@ -654,7 +652,6 @@ Imports System.Threading
         bdm.GetJobs(True)
         Dim btm As SharpBits.Base.BitsManager = bdm.GetBitsManager()
         Dim updatesFolder As String
-        Dim windowsFolder As String = System.Environment.GetEnvironmentVariable("SystemRoot")
         Dim ini As New DradaNiaIniSettings()
         Dim numApps As String = ini("UpdateApps", "AppCount")
 
@@ -665,15 +662,15 @@ Imports System.Threading
             Dim max As Integer = CInt(numApps)
             allUpdates = Me.Updates()
             Dim updateInfo(1) As String
-            Dim remoteFileInfo(1) As String
+            Dim manufacturerNames(1) As String
             Dim appName As String
             Dim appIniPath As String
-            Dim remoteFileName As String = ""
+            Dim errorMessage As String = ""
             Dim ver, dirPath As String
-            Dim iniPath As String
+            Dim catalogPath As String
             Dim mdbPath As String
             Dim folder As String
-            Dim shortFolder As String
+            Dim catalogUpdateName As String
             Dim appVersion As String
             Dim dbVersion, onlineVersion, remotePath As String
             Dim paths() As String
@@ -685,7 +682,7 @@ Imports System.Threading
             Dim versionIniSection As String
             Dim versionIniKey As String
             Dim expectedUpdateName As String
-            Dim oldUpdate As Boolean
+            Dim queueUpdate As Boolean
             Dim updateList() As DradaNiaUpdate
 
             If Not CreateAppDataFolder() Then
@@ -701,7 +698,7 @@ Imports System.Threading
                 appIniPath = ReplaceVariablesInPath(appIniPath)
                 versionIniSection = ini("UpdateApps", "VersionIniSection" & i.ToString)
                 versionIniKey = ini("UpdateApps", "VersionIniKey" & i.ToString)
-                appTitleLike = (ini("UpdateApps", "AppTitleLike" & i.ToString))
+                appTitleLike = ini("UpdateApps", "AppTitleLike" & i.ToString)
                 processName = ini("UpdateApps", "ProcessName" & i.ToString)
                 iniSectionName = ini("UpdateApps", "IniCatalogsSection" & i.ToString)
 
@@ -711,10 +708,10 @@ Imports System.Threading
                     expectedUpdateName = "Program Update - " & appName
                     ver = ""
                     remotePath = ""
-                    remoteFileName = ""
-                    oldUpdate = False
+                    errorMessage = ""
+                    queueUpdate = False
 
-                    If GetLatestOnlineProgramVersionAndUpdaterPath(appName, ver, remotePath, remoteFileName) Then
+                    If GetLatestOnlineProgramVersionAndUpdaterPath(appName, ver, remotePath, errorMessage) Then
                         appVersion = ReadIniFileSetting(versionIniSection, versionIniKey, appIniPath, Nothing)
                         ' When a newer version is online, an update is queued if none exists by
                         ' that name. If one exists, queuing happens only when an older pending one
@@ -722,7 +719,7 @@ Imports System.Threading
                         ' blocks a duplicate.
                         If IsVersionNewer(ver, appVersion) Then
                             If Not allUpdates.UpdateNameExists(expectedUpdateName) Then
-                                oldUpdate = True
+                                queueUpdate = True
                             Else
                                 updateList = allUpdates.GetUpdatesByName(expectedUpdateName)
                                 If Not updateList Is Nothing Then
@@ -736,7 +733,7 @@ Imports System.Threading
                                                 RaiseEvent ErrorCheckingUpdates("Unable to cancel update, " & expectedUpdateName & ": " & ex.Message)
                                             End Try
 
-                                            oldUpdate = True
+                                            queueUpdate = True
                                         End If
                                     Next
                                 End If
@@ -761,7 +758,7 @@ Imports System.Threading
                             End If
                         End If
                     End If
-                    If oldUpdate Then
+                    If queueUpdate Then
                         folder = updatesFolder & "\" & appName
                         If VerifyFolder(folder) Then
                             ' The local file takes the last segment of the remote path, e.g.
@@ -789,19 +786,19 @@ Imports System.Threading
                     ' CatalogPath comes from the program's own ini. Each catalog entry is
                     ' comma-separated, and its first field names the subfolder holding the .mdp
                     ' databases.
-                    iniPath = ReadIniFileSetting("Program", "CatalogPath", appIniPath, Nothing)
+                    catalogPath = ReadIniFileSetting("Program", "CatalogPath", appIniPath, Nothing)
                     Dim suffixNmbr As Integer
                     Dim catalogs As ArrayList = GetCatalogList(iniSectionName, programIni)
                     For Each catalog As String In catalogs
                         updateInfo = Split(catalog, ",")
                         suffix = updateInfo(0)
-                        shortFolder = "Catalog Update - " & suffix
-                        dirPath = Path.Combine(iniPath, suffix)
+                        catalogUpdateName = "Catalog Update - " & suffix
+                        dirPath = Path.Combine(catalogPath, suffix)
 
                         If Directory.Exists(dirPath) Then
                             paths = Directory.GetFiles(dirPath, "*.mdp")
                             For Each fileName As String In paths
-                                oldUpdate = False
+                                queueUpdate = False
                                 ' Directory.GetFiles already returns full paths. Path.Combine with
                                 ' a rooted second argument returns that argument, so folder is
                                 ' just the file path.
@@ -811,8 +808,8 @@ Imports System.Threading
                                 adapt.Fill(table)
                                 ' Concatenating with "" turns a DBNull column into an empty string
                                 ' instead of throwing. Only the first row of ManufInfo is read.
-                                remoteFileInfo(0) = table.Rows(0).Item("FTPCat_LogonName") & ""
-                                remoteFileInfo(1) = table.Rows(0).Item("Manuf_ShortName") & ""
+                                manufacturerNames(0) = table.Rows(0).Item("FTPCat_LogonName") & ""
+                                manufacturerNames(1) = table.Rows(0).Item("Manuf_ShortName") & ""
                                 dbVersion = table.Rows(0).Item("FTPCat_Version") & ""
                                 mdbPath = table.Rows(0).Item("FTPCat_DircFile") & ""
 
@@ -827,17 +824,17 @@ Imports System.Threading
                                 ' paths is reused here: the lookup fills it with download URLs for
                                 ' this catalog, one per file.
                                 paths = New String(0) {""}
-                                remoteFileName = ""
-                                If GetLatestOnlineCatalogVersionAndUpdaterPath(remoteFileInfo, mdbPath, onlineVersion, paths, remoteFileName) Then
+                                errorMessage = ""
+                                If GetLatestOnlineCatalogVersionAndUpdaterPath(manufacturerNames, mdbPath, onlineVersion, paths, errorMessage) Then
                                     If IsVersionNewer(onlineVersion, dbVersion) Then
                                         ' OrElse binds looser than And, so this reads as: no
                                         ' updates at all, or neither the plain nor the "(1)" name
                                         ' exists. In both cases the catalog is treated as having
                                         ' no pending update.
-                                        If allUpdates.Count = 0 OrElse (Not allUpdates.UpdateNameExists(shortFolder)) And (Not allUpdates.UpdateNameExists(shortFolder & "(1)")) Then
-                                            oldUpdate = True
+                                        If allUpdates.Count = 0 OrElse (Not allUpdates.UpdateNameExists(catalogUpdateName)) And (Not allUpdates.UpdateNameExists(catalogUpdateName & "(1)")) Then
+                                            queueUpdate = True
                                         Else
-                                            updateList = allUpdates.GetUpdatesByName(shortFolder)
+                                            updateList = allUpdates.GetUpdatesByName(catalogUpdateName)
                                             If Not updateList Is Nothing Then
                                                 For Each u In updateList
                                                     If IsVersionNewer(onlineVersion, u.Version) Then
@@ -848,7 +845,7 @@ Imports System.Threading
                                                             WriteToEventLog("Unable to cancel update, " & expectedUpdateName & ": " & ex.Message, "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
                                                             RaiseEvent ErrorCheckingUpdates("Unable to cancel update, " & expectedUpdateName & ": " & ex.Message)
                                                         End Try
-                                                        oldUpdate = True
+                                                        queueUpdate = True
                                                     End If
                                                 Next
                                             End If
@@ -858,7 +855,7 @@ Imports System.Threading
                                             ' unbroken run.
                                             suffixNmbr = 1
                                             Do While True
-                                                updateList = allUpdates.GetUpdatesByName(shortFolder & "(" & suffixNmbr.ToString() & ")")
+                                                updateList = allUpdates.GetUpdatesByName(catalogUpdateName & "(" & suffixNmbr.ToString() & ")")
                                                 If updateList Is Nothing Then Exit Do
                                                 For Each u In updateList
                                                     If IsVersionNewer(onlineVersion, u.Version) Then
@@ -869,13 +866,13 @@ Imports System.Threading
                                                             WriteToEventLog("Unable to cancel update, " & expectedUpdateName & ": " & ex.Message, "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
                                                             RaiseEvent ErrorCheckingUpdates("Unable to cancel update, " & expectedUpdateName & ": " & ex.Message)
                                                         End Try
-                                                        oldUpdate = True
+                                                        queueUpdate = True
                                                     End If
                                                 Next
                                                 suffixNmbr += 1
                                             Loop
                                         End If
-                                        If oldUpdate Then
+                                        If queueUpdate Then
                                             Dim appNamePostfix As String
                                             ' A catalog split into several files gets numbered
                                             ' update names. The postfix starts at "0" and is
@@ -890,23 +887,23 @@ Imports System.Threading
                                             For Each url As String In paths
                                                 ' Every part of a catalog is stored in a folder
                                                 ' named after the manufacturer short name.
-                                                folder = updatesFolder & "\" & remoteFileInfo(1)
+                                                folder = updatesFolder & "\" & manufacturerNames(1)
                                                 If VerifyFolder(folder) Then
                                                     If appNamePostfix.Length > 0 Then
                                                         appNamePostfix = CStr(CInt(appNamePostfix) + 1)
                                                     End If
 
-                                                    folder = updatesFolder & "\" & remoteFileInfo(1) & "\" & Mid(url, InStrRev(url, "/") + 1)
+                                                    folder = updatesFolder & "\" & manufacturerNames(1) & "\" & Mid(url, InStrRev(url, "/") + 1)
                                                     If File.Exists(folder) Then
                                                         Try
                                                             File.Delete(folder)
-                                                            CreateUpdate(shortFolder & IIf(appNamePostfix.Length > 0, "(" & appNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
+                                                            CreateUpdate(catalogUpdateName & IIf(appNamePostfix.Length > 0, "(" & appNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
                                                         Catch ex As Exception
                                                             WriteToEventLog("Unable to overwrite previously downloaded update, " & folder & ": " & ex.Message, "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
                                                             RaiseEvent ErrorCheckingUpdates("Unable to overwrite previously downloaded update, " & folder & ": " & ex.Message)
                                                         End Try
                                                     Else
-                                                        CreateUpdate(shortFolder & IIf(appNamePostfix.Length > 0, "(" & appNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
+                                                        CreateUpdate(catalogUpdateName & IIf(appNamePostfix.Length > 0, "(" & appNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
                                                     End If
                                                 Else
                                                     WriteToEventLog("Unable to create local folder for downloading manufacturer update.", "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
@@ -916,10 +913,10 @@ Imports System.Threading
                                         End If
                                     End If
                                 Else
-                                    ' When the lookup fails, remoteFileName holds the message
+                                    ' When the lookup fails, errorMessage holds the message
                                     ' passed on as the error text.
-                                    If remoteFileName.Length > 0 Then
-                                        RaiseEvent ErrorCheckingUpdates(remoteFileName)
+                                    If errorMessage.Length > 0 Then
+                                        RaiseEvent ErrorCheckingUpdates(errorMessage)
                                     End If
                                 End If
                             Next

@@ -93,7 +93,7 @@ Public Class INIFile
                 c = sr.ReadToEnd
                 sr.Close()
             End Using
-            Contents = (c)
+            Contents = c
         End If
     End Sub
 
@@ -246,7 +246,7 @@ Public Class INIFile
             k.Name = KeyName
             s.Keys.Add(k)
         End If
-        k.Value = (Value)
+        k.Value = Value
     End Sub
 
     ''' <summary>

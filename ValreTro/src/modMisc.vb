@@ -64,7 +64,6 @@ Module modMisc
     Friend Function CreateAppDataFolder() As Boolean
 
         Try
-            Dim di As DirectoryInfo
             Dim fp As String
             'app folder for update data
             fp = AppDataFolder()
@@ -187,7 +186,7 @@ Module modMisc
                 If Not p.EnableRaisingEvents Then
                     p.EnableRaisingEvents = True
                 End If
-                blnCtrlDone = p.CloseMainWindow()
+                p.CloseMainWindow()
                 blnCtrlDone = WaitForProcessExit(p, timeoutInMilliseconds)
                 blnClosed = blnCtrlDone
                 Exit For
@@ -202,7 +201,7 @@ Module modMisc
 
         ' When no window matches, the warning is logged but True is still returned, because
         ' blnCtrlDone keeps its starting value. Otherwise the result is whether the process exited
-        ' within the timeout, since the CloseMainWindow result is overwritten.
+        ' within the timeout, whatever CloseMainWindow answered.
         Return blnCtrlDone
 
     End Function
@@ -216,7 +215,6 @@ Module modMisc
         Dim strTargetName As String
         Dim blnClosed As Boolean
         Dim blnCtrlDone As Boolean = True
-        Dim blnFound As Boolean = False
 
         blnClosed = False
 
@@ -254,7 +252,7 @@ Module modMisc
                 If Not p.EnableRaisingEvents Then
                     p.EnableRaisingEvents = True
                 End If
-                blnCtrlDone = p.CloseMainWindow()
+                p.CloseMainWindow()
                 blnCtrlDone = WaitForProcessExit(p, timeoutInMilliseconds)
                 blnClosed = blnCtrlDone
                 Exit For
@@ -429,8 +427,6 @@ Module modMisc
 
     Public Function TestWebService() As String
 
-        Dim blnTest As Boolean
-
         'Test web service
         Try
             'create service proxy
@@ -441,7 +437,7 @@ Module modMisc
             ' other online calls also use.
             gwebSvc.Endpoint.Binding.SendTimeout = New TimeSpan(0, 0, 15)
             ' Success means only that Test did not throw. Its Boolean result is not checked.
-            blnTest = gwebSvc.Test
+            gwebSvc.Test()
             Return ""
         Catch ex As Exception
             Return "Web service test failure: " & ex.Message
@@ -456,7 +452,6 @@ Module modMisc
         Dim intMaxLen As Integer
         Dim i As Integer
         Dim j As Integer
-        Dim blnFound As Boolean
         Dim intLatestPart As Integer
         Dim intCurrPart As Integer
 
