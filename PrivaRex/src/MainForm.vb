@@ -35,7 +35,7 @@ Public Class MainForm
 
     Private ReadOnly _RefreshLock As New Object
     Private ReadOnly _ShowUpdatesLock As New Object
-    Private ReadOnly _CheckInstallState As New Object
+    Private ReadOnly _CheckInstallStateLock As New Object
 
     Private _refreshing As Boolean
     Private _handlingTimerTick As Boolean
@@ -68,7 +68,7 @@ Public Class MainForm
 
 #End Region
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles hideButton.Click
+    Private Sub hideButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles hideButton.Click
         ' Stop polling before hiding.
         _timer.Enabled = False
         Me.Hide()
@@ -112,7 +112,7 @@ Public Class MainForm
             Dim d As New CheckInstallStateDelegate(AddressOf Me.CheckInstallState)
             Me.Invoke(d)
         Else
-            SyncLock _CheckInstallState
+            SyncLock _CheckInstallStateLock
                 Try
                     ' While installing, polling stops and only Cancel is offered.
                     If UpdateManager.Installing Then
@@ -170,10 +170,10 @@ Public Class MainForm
                 If Not _refreshing Then
                     _refreshing = True
                     Try
-                        Dim stati As List(Of DradaNiaUpdateStatus) = UpdateManager.GetUpdateStatuses
+                        Dim statuses As List(Of DradaNiaUpdateStatus) = UpdateManager.GetUpdateStatuses
                         ListView1.Items.Clear()
                         _tmpShowInstallButton = False
-                        For Each s As DradaNiaUpdateStatus In stati
+                        For Each s As DradaNiaUpdateStatus In statuses
                             If s.Status = "Downloaded" Then
                                 If Not _installing Then
                                     If readyToInstall.Count > 0 Then

@@ -117,7 +117,7 @@ Module mainModule
         If procs.Length = 1 Then
             Return False
         Else
-            For n As Integer = 0 To procs.Length - 1 Step 1
+            For n As Integer = 0 To procs.Length - 1
                 If procs(n).StartTime < currProcess.StartTime Then
                     Return True ' Found
                 End If
@@ -160,7 +160,7 @@ Module mainModule
 
     Public Sub CreateStartupFolderShortcut()
         Try
-            Dim IShell As New IWshRuntimeLibrary.WshShellClass
+            Dim wshShell As New IWshRuntimeLibrary.WshShellClass
             Dim objShortcut As IWshRuntimeLibrary.IWshShortcut
             Dim startupFolderPath As String = Environment.GetFolderPath(Environment.SpecialFolder.Startup)
             Dim shortcutPath As String = Path.Combine(startupFolderPath, "CyveBex Updater.lnk")
@@ -168,7 +168,7 @@ Module mainModule
             ' An existing shortcut is left as it is, including its target path. Only the per-user
             ' Startup folder is written.
             If Not File.Exists(shortcutPath) Then 'if no shortcut exists
-                objShortcut = CType(IShell.CreateShortcut(shortcutPath), IWshRuntimeLibrary.IWshShortcut)
+                objShortcut = CType(wshShell.CreateShortcut(shortcutPath), IWshRuntimeLibrary.IWshShortcut)
                 objShortcut.TargetPath = Application.ExecutablePath
                 objShortcut.WorkingDirectory = Application.StartupPath
                 objShortcut.Description = "CyveBex Updater"
