@@ -6,10 +6,10 @@ Public Class AppContent
     Public Sub New()
         '   Start remoting and expose our remoting interface
         Try
-            Dim tcpPORT As Integer = GetAvailableTcpPort()
+            Dim tcpPort As Integer = GetAvailableTcpPort()
             RemotingConfiguration.RegisterWellKnownServiceType(GetType(DradaNiaUpdateInstaller.DradaNiaUpdateInstaller), "DradaNiaUpdateInstaller", WellKnownObjectMode.SingleCall)
-            ChannelServices.RegisterChannel(CreateLocalTcpChannel(tcpPORT), False)
-            SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", tcpPORT.ToString)
+            ChannelServices.RegisterChannel(CreateLocalTcpChannel(tcpPort), False)
+            SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", tcpPort.ToString)
         Catch ex As Exception
             WriteToEventLog("Error loading: " & ex.Message, "ZenmeLor.exe", EventLogEntryType.Error, "ValreTro")
             End
@@ -23,16 +23,16 @@ Public Class AppContent
     End Function
     Private Function GetAvailableTcpPort() As Integer
         Dim props As Net.NetworkInformation.IPGlobalProperties = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties
-        Dim tcpConnInfoArray As Net.IPEndPoint
-        Dim tcpListenFrom As Net.IPEndPoint() = props.GetActiveTcpListeners()
+        Dim listenerEndPoint As Net.IPEndPoint
+        Dim activeListeners As Net.IPEndPoint() = props.GetActiveTcpListeners()
         For portNumber = 65535 To 49152 Step -1  'Highest First
             Dim portInUse As Boolean = False
-            For Each tcpConnInfoArray In tcpListenFrom
-                If tcpConnInfoArray.Port = portNumber Then
+            For Each listenerEndPoint In activeListeners
+                If listenerEndPoint.Port = portNumber Then
                     portInUse = True
                     Exit For
                 End If
-            Next tcpConnInfoArray
+            Next listenerEndPoint
             If Not portInUse Then
                 Return portNumber
             End If

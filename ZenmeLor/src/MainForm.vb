@@ -11,10 +11,10 @@ Public Class MainForm
             If runningProcs.Length > 1 Then
                 End
             End If
-            Dim tcpPORT As Integer = GetAvailableTcpPort()
-            SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", tcpPORT.ToString)
+            Dim tcpPort As Integer = GetAvailableTcpPort()
+            SaveSetting("DradaNiaUpdateInstaller", "Settings", "TCP Port", tcpPort.ToString)
             RemotingConfiguration.RegisterWellKnownServiceType(GetType(DradaNiaUpdateInstaller.DradaNiaUpdateInstaller), "DradaNiaUpdateInstaller", WellKnownObjectMode.SingleCall)
-            ChannelServices.RegisterChannel(CreateLocalTcpChannel(tcpPORT), False)
+            ChannelServices.RegisterChannel(CreateLocalTcpChannel(tcpPort), False)
             Dim xPos As Integer = (Screen.PrimaryScreen.WorkingArea.Width - Me.Width)
             Dim yPos As Integer = (Screen.PrimaryScreen.WorkingArea.Height - Me.Height)
             Me.Location = New Point(xPos, yPos)
@@ -31,16 +31,16 @@ Public Class MainForm
     End Function
     Private Function GetAvailableTcpPort() As Integer
         Dim props As Net.NetworkInformation.IPGlobalProperties = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties
-        Dim tcpConnInfoArray As Net.IPEndPoint
-        Dim tcpListenFrom As Net.IPEndPoint() = props.GetActiveTcpListeners()
+        Dim listenerEndPoint As Net.IPEndPoint
+        Dim activeListeners As Net.IPEndPoint() = props.GetActiveTcpListeners()
         For portNumber = 65535 To 49152 Step -1  'Highest First
             Dim portInUse As Boolean = False
-            For Each tcpConnInfoArray In tcpListenFrom
-                If tcpConnInfoArray.Port = portNumber Then
+            For Each listenerEndPoint In activeListeners
+                If listenerEndPoint.Port = portNumber Then
                     portInUse = True
                     Exit For
                 End If
-            Next tcpConnInfoArray
+            Next listenerEndPoint
             If Not portInUse Then
                 Return portNumber
             End If
