@@ -46,7 +46,6 @@ Public Class DradaNiaUpdates
     End Property
 
     Friend Function GetRow(ByVal g As Guid) As DataRow
-        GetRow = Nothing
         Dim dt As DataTable = _ds.Tables(0)
         ' Rows.Find needs a primary key on the table and returns Nothing when no row has
         ' the key. This method takes no lock.
@@ -425,7 +424,6 @@ Public Class DradaNiaUpdates
     End Function
 
     Private Function GetUpdateFromRecord(ByVal r As DataRow) As DradaNiaUpdate
-        GetUpdateFromRecord = Nothing
         Dim g As Guid = CType(r("GUID"), Guid)
 
         Dim bm As BitsManagerSvr = BitsManagerSvr.Instance()
