@@ -873,37 +873,37 @@ Imports System.Threading
                                             Loop
                                         End If
                                         If queueUpdate Then
-                                            Dim appNamePostfix As String
+                                            Dim updateNamePostfix As String
                                             ' A catalog split into several files gets numbered
                                             ' update names. The postfix starts at "0" and is
                                             ' incremented before first use, so three URLs produce
                                             ' "(1)", "(2)" and "(3)", as the scan above expects. A
                                             ' single URL gets no suffix.
                                             If paths.Count > 1 Then
-                                                appNamePostfix = "0"
+                                                updateNamePostfix = "0"
                                             Else
-                                                appNamePostfix = ""
+                                                updateNamePostfix = ""
                                             End If
                                             For Each url As String In paths
                                                 ' Every part of a catalog is stored in a folder
                                                 ' named after the manufacturer short name.
                                                 folder = updatesFolder & "\" & manufacturerNames(1)
                                                 If VerifyFolder(folder) Then
-                                                    If appNamePostfix.Length > 0 Then
-                                                        appNamePostfix = CStr(CInt(appNamePostfix) + 1)
+                                                    If updateNamePostfix.Length > 0 Then
+                                                        updateNamePostfix = CStr(CInt(updateNamePostfix) + 1)
                                                     End If
 
                                                     folder = updatesFolder & "\" & manufacturerNames(1) & "\" & Mid(url, InStrRev(url, "/") + 1)
                                                     If File.Exists(folder) Then
                                                         Try
                                                             File.Delete(folder)
-                                                            CreateUpdate(catalogUpdateName & IIf(appNamePostfix.Length > 0, "(" & appNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
+                                                            CreateUpdate(catalogUpdateName & IIf(updateNamePostfix.Length > 0, "(" & updateNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
                                                         Catch ex As Exception
                                                             WriteToEventLog("Unable to overwrite previously downloaded update, " & folder & ": " & ex.Message, "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
                                                             RaiseEvent ErrorCheckingUpdates("Unable to overwrite previously downloaded update, " & folder & ": " & ex.Message)
                                                         End Try
                                                     Else
-                                                        CreateUpdate(catalogUpdateName & IIf(appNamePostfix.Length > 0, "(" & appNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
+                                                        CreateUpdate(catalogUpdateName & IIf(updateNamePostfix.Length > 0, "(" & updateNamePostfix & ")", ""), appName, onlineVersion, folder, url, appTitleLike, processName, btm)
                                                     End If
                                                 Else
                                                     WriteToEventLog("Unable to create local folder for downloading manufacturer update.", "ValreTro.dll", EventLogEntryType.Error, "ValreTro")
